@@ -130,7 +130,15 @@ Module Module1
     End Sub
 
     Sub help_message()
-
+        Console.WriteLine("Up / Down: move the camera forward / back")
+        Console.WriteLine("Left / Right: turn the model left / right")
+        Console.WriteLine("S: next skin")
+        Console.WriteLine("F1 (with S): this help")
+        Console.WriteLine("0 / 9: turn the head")
+        Console.WriteLine("W: hide / show the railgun")
+        Console.WriteLine("H: next upper part sequence")
+        Console.WriteLine("L: next lower part sequence; the upper part follows when it has one of that name")
+        Console.WriteLine("Escape: quit")
     End Sub
 
     Public Function load_object(ByVal file_name As String, ByVal bmp_file As String, _
