@@ -1,9 +1,3 @@
-Imports System.IO
-Imports System.Text
-Imports System.Text.RegularExpressions
-Imports md3_console
-Imports Xunit
-
 ' Each job runs the built program under Mono in the folder holding model/ and help.jpg, one line
 ' of held keys a frame on standard input, and reads the frames that the engine stand-in prints.
 Public Class Md3ConsoleTests
@@ -105,12 +99,12 @@ engine closed
     <Fact>
     Sub Missing_files_leave_parts_out_and_skins_skipped()
         Dim dir = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        For Each file In Directory.GetFiles(Data, "*", SearchOption.AllDirectories)
-            Directory.CreateDirectory(Path.GetDirectoryName(dir & file.Substring(Data.Length)))
-            System.IO.File.Copy(file, dir & file.Substring(Data.Length))
+        For Each source In Directory.GetFiles(Data, "*", SearchOption.AllDirectories)
+            Directory.CreateDirectory(Path.GetDirectoryName(dir & source.Substring(Data.Length)))
+            File.Copy(source, dir & source.Substring(Data.Length))
         Next
-        System.IO.File.Delete(Path.Combine(dir, "model/animation.cfg"))
-        System.IO.File.Delete(Path.Combine(dir, "model/skins/skin1.jpg"))
+        File.Delete(Path.Combine(dir, "model/animation.cfg"))
+        File.Delete(Path.Combine(dir, "model/skins/skin1.jpg"))
         Dim output = Run(dir, "S", "S", "S", "S H L")
         Assert.Equal("- model/skins/skin2.jpg model/skins/skin3.jpg model/skins/skin4.jpg model/skins/skin4.jpg", Track(output, "Head.md3", "bitmap"))
         Assert.Contains("  model/Head.md3 on - bitmap - z", output)
