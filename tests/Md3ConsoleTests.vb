@@ -17,9 +17,14 @@ Public Class Md3ConsoleTests
         End Using
     End Function
 
+    ' What the pattern's group matches, in each rendered frame.
+    Shared Function Values(output As String, pattern As String) As String
+        Return String.Join(" ", Regex.Matches(output, pattern).Cast(Of Match).Select(Function(m) m.Groups(1).Value))
+    End Function
+
     ' One field of an object's line in each rendered frame.
     Shared Function Track(output As String, file As String, field As String) As String
-        Return String.Join(" ", Regex.Matches(output, "  model/" & file & " on .* " & field & " (\S+)").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
+        Return Values(output, "  model/" & file & " on .* " & field & " (\S+)")
     End Function
 
     <Fact>
@@ -42,8 +47,7 @@ engine closed
 
     <Fact>
     Sub Up_and_Down_move_the_camera_to_and_from_the_model()
-        Dim output = Run(Data, "Up", "Down", "Down")
-        Assert.Equal("180.0 179.0 180.0 181.0", String.Join(" ", Regex.Matches(output, "camera (\S+)").Cast(Of Match).Select(Function(m) m.Groups(1).Value)))
+        Assert.Equal("180.0 179.0 180.0 181.0", Values(Run(Data, "Up", "Down", "Down"), "camera (\S+)"))
     End Sub
 
     <Fact>
