@@ -211,7 +211,7 @@ Module Module1
         my_text.Append(sequence_name)
         my_text.Append(frame.ToString)
 
-        Dim font As UInt32 = STATE_font_create("Ariel", 10, 0)
+        Static font As UInt32 = STATE_font_create("Ariel", 10, 0)
         STATE_font_write_text(font, my_text.ToString, x, Y, 255, 255, 255, 120, 0, INT_MAX)
         Return
     End Sub
