@@ -64,8 +64,8 @@ engine closed
     End Sub
 
     <Fact>
-    Sub F1_with_S_writes_the_help_and_F1_alone_does_not()
-        Dim output = Run(Data, "F1", "S F1")
+    Sub F1_writes_the_help()
+        Dim output = Run(Data, "", "F1")
         Assert.Single(Regex.Matches(output, "^Escape: quit$", RegexOptions.Multiline))
         Assert.True(output.IndexOf("Escape: quit") > output.IndexOf("frame 2"))
     End Sub

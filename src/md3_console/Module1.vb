@@ -87,9 +87,9 @@ Module Module1
             End If
             If (GetAsyncKeyState(&H53) And 1) <> 0 Then 'S
                 switch_skin(skins, 4, obj1, obj2, obj3)
-                If (GetAsyncKeyState(&H70) And 1) <> 0 Then 'F1
-                    help_message()
-                End If
+            End If
+            If (GetAsyncKeyState(&H70) And 1) <> 0 Then 'F1
+                help_message()
             End If
             If GetAsyncKeyState(&H30) < 0 Then '0
                 STATE_object_rotate_z(obj3, 1.0, 1)
@@ -133,7 +133,7 @@ Module Module1
         Console.WriteLine("Up / Down: move the camera forward / back")
         Console.WriteLine("Left / Right: turn the model left / right")
         Console.WriteLine("S: next skin")
-        Console.WriteLine("F1 (with S): this help")
+        Console.WriteLine("F1: this help")
         Console.WriteLine("0 / 9: turn the head")
         Console.WriteLine("W: hide / show the railgun")
         Console.WriteLine("H: next upper part sequence")
