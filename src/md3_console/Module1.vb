@@ -63,32 +63,32 @@ Module Module1
         light = STATE_light2_create_directional_light("my_light", vec)
         ' The low bit of GetAsyncKeyState is set when the key was pressed since the previous call,
         ' so the loop ends after one press of Escape.
-        Do While (GetAsyncKeyState(&H1B) And 1) = 0
+        Do While (GetAsyncKeyState(KEY_ESCAPE) And 1) = 0
             STATE_engine_render(NULL, cam)
             write_frame_number("Lower part sequence (Press L to change)", obj1, 0, 50)
             write_frame_number("Upper part sequence (Press H to change)", obj2, 0, 60)
             ' A negative result means the key is held right now, so held keys act on every frame.
             ' The low-bit tests below act once per press instead.
-            If GetAsyncKeyState(&H26) < 0 Then
+            If GetAsyncKeyState(KEY_UP) < 0 Then
                 STATE_camera_move(cam, 0, 1.0, 0.0, 0.0)
             End If
-            If GetAsyncKeyState(&H28) < 0 Then
+            If GetAsyncKeyState(KEY_DOWN) < 0 Then
                 STATE_camera_move(cam, 0, -1.0, 0.0, 0.0)
             End If
             Dim obj As UInt32 = obj1
             ' The model turns 0.5 every frame even with no key held. Left adds 1.0 for a net 1.5
             ' per frame, and right adds -2.0 for a net -1.5.
             STATE_object_rotate_z(obj, 0.5, 1)
-            If GetAsyncKeyState(&H25) < 0 Then
+            If GetAsyncKeyState(KEY_LEFT) < 0 Then
                 STATE_object_rotate_z(obj, 1.0, 1)
             End If
-            If GetAsyncKeyState(&H27) < 0 Then
+            If GetAsyncKeyState(KEY_RIGHT) < 0 Then
                 STATE_object_rotate_z(obj, -2.0, 1)
             End If
             If (GetAsyncKeyState(&H53) And 1) <> 0 Then 'S
                 switch_skin(skins, 4, obj1, obj2, obj3)
             End If
-            If (GetAsyncKeyState(&H70) And 1) <> 0 Then 'F1
+            If (GetAsyncKeyState(KEY_F1) And 1) <> 0 Then
                 help_message()
             End If
             If GetAsyncKeyState(&H30) < 0 Then '0
