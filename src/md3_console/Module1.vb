@@ -75,15 +75,14 @@ Module Module1
             If GetAsyncKeyState(KEY_DOWN) < 0 Then
                 STATE_camera_move(cam, 0, -1.0, 0.0, 0.0)
             End If
-            Dim obj As UInt32 = obj1
             ' The model turns 0.5 every frame even with no key held. Left adds 1.0 for a net 1.5
             ' per frame, and right adds -2.0 for a net -1.5.
-            STATE_object_rotate_z(obj, 0.5, 1)
+            STATE_object_rotate_z(obj1, 0.5, 1)
             If GetAsyncKeyState(KEY_LEFT) < 0 Then
-                STATE_object_rotate_z(obj, 1.0, 1)
+                STATE_object_rotate_z(obj1, 1.0, 1)
             End If
             If GetAsyncKeyState(KEY_RIGHT) < 0 Then
-                STATE_object_rotate_z(obj, -2.0, 1)
+                STATE_object_rotate_z(obj1, -2.0, 1)
             End If
             If (GetAsyncKeyState(&H53) And 1) <> 0 Then 'S
                 switch_skin(skins, 4, obj1, obj2, obj3)
