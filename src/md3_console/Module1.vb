@@ -19,7 +19,7 @@ Module Module1
         Dim obj2 As UInt32 = 0
         Dim obj3 As UInt32 = 0
         Dim railgun As UInt32 = 0
-        Dim font As UInt32 = 0
+        Dim help_bitmap As UInt32 = 0
         Dim vec() As Double
         Dim light As UInt32 = 0
         Dim skins() As UInt32
@@ -56,8 +56,8 @@ Module Module1
 
         STATE_engine_show_frames_per_second_rate(-1)
 
-        font = STATE_bitmap_load("help.jpg", -1)
-        STATE_layer_create(65, 2, 98, 45, font, 0)
+        help_bitmap = STATE_bitmap_load("help.jpg", -1)
+        STATE_layer_create(65, 2, 98, 45, help_bitmap, 0)
         vec = New Double() {-1, -1, 0}
 
         light = STATE_light2_create_directional_light("my_light", vec)
