@@ -15,24 +15,24 @@ Module Module1
     Sub Main()
 
         Dim cam As UInt32 = 0
-        Dim obj1 As UInt32 = 0
-        Dim obj2 As UInt32 = 0
-        Dim obj3 As UInt32 = 0
+        Dim legs As UInt32 = 0
+        Dim torso As UInt32 = 0
+        Dim head As UInt32 = 0
         Dim railgun As UInt32 = 0
         Dim help_bitmap As UInt32 = 0
         Dim vec() As Double
         Dim light As UInt32 = 0
         Dim skins() As UInt32
 
-        obj1 = load_object("model\\Lower.md3", "model\\skins\\skin1.jpg", "model\\animation.cfg", "LEGS_")
-        obj2 = load_object("model\\Upper.md3", "model\\skins\\skin1.jpg", "model\\animation.cfg", "TORSO_")
-        obj3 = load_object("model\\Head.md3", "model\\skins\\skin1.jpg", "", "")
+        legs = load_object("model\\Lower.md3", "model\\skins\\skin1.jpg", "model\\animation.cfg", "LEGS_")
+        torso = load_object("model\\Upper.md3", "model\\skins\\skin1.jpg", "model\\animation.cfg", "TORSO_")
+        head = load_object("model\\Head.md3", "model\\skins\\skin1.jpg", "", "")
         railgun = load_object("model\\railgun.md3", "", "", "")
 
         '//connecting models
-        STATE_object_md3_connect_models_automatic(obj1, obj2)
-        STATE_object_md3_connect_models_automatic(obj2, obj3)
-        STATE_object_md3_connect_models_automatic(obj2, railgun)
+        STATE_object_md3_connect_models_automatic(legs, torso)
+        STATE_object_md3_connect_models_automatic(torso, head)
+        STATE_object_md3_connect_models_automatic(torso, railgun)
 
         ' //skins
         ReDim skins(3)
@@ -42,9 +42,9 @@ Module Module1
         skins(3) = STATE_bitmap_load("model\\skins\\skin4.jpg", -1)
 
         '//animations (gestures)
-        set_animation_sequence(obj2, "GESTURE")
+        set_animation_sequence(torso, "GESTURE")
 
-        set_animation_sequence(obj1, "WALK")
+        set_animation_sequence(legs, "WALK")
 
         '//maximize
         STATE_engine_maximize_default_rendering_window()
@@ -65,8 +65,8 @@ Module Module1
         ' so the loop ends after one press of Escape.
         Do While (GetAsyncKeyState(KEY_ESCAPE) And 1) = 0
             STATE_engine_render(NULL, cam)
-            write_frame_number("Lower part sequence (Press L to change)", obj1, 0, 50)
-            write_frame_number("Upper part sequence (Press H to change)", obj2, 0, 60)
+            write_frame_number("Lower part sequence (Press L to change)", legs, 0, 50)
+            write_frame_number("Upper part sequence (Press H to change)", torso, 0, 60)
             ' A negative result means the key is held right now, so held keys act on every frame.
             ' The low-bit tests below act once per press instead.
             If GetAsyncKeyState(KEY_UP) < 0 Then
@@ -77,24 +77,24 @@ Module Module1
             End If
             ' The model turns 0.5 every frame even with no key held. Left adds 1.0 for a net 1.5
             ' per frame, and right adds -2.0 for a net -1.5.
-            STATE_object_rotate_z(obj1, 0.5, 1)
+            STATE_object_rotate_z(legs, 0.5, 1)
             If GetAsyncKeyState(KEY_LEFT) < 0 Then
-                STATE_object_rotate_z(obj1, 1.0, 1)
+                STATE_object_rotate_z(legs, 1.0, 1)
             End If
             If GetAsyncKeyState(KEY_RIGHT) < 0 Then
-                STATE_object_rotate_z(obj1, -2.0, 1)
+                STATE_object_rotate_z(legs, -2.0, 1)
             End If
             If (GetAsyncKeyState(&H53) And 1) <> 0 Then 'S
-                switch_skin(skins, 4, obj1, obj2, obj3)
+                switch_skin(skins, 4, legs, torso, head)
             End If
             If (GetAsyncKeyState(KEY_F1) And 1) <> 0 Then
                 help_message()
             End If
             If GetAsyncKeyState(&H30) < 0 Then '0
-                STATE_object_rotate_z(obj3, 1.0, 1)
+                STATE_object_rotate_z(head, 1.0, 1)
             End If
             If GetAsyncKeyState(&H39) < 0 Then '9
-                STATE_object_rotate_z(obj3, -1.0, 1)
+                STATE_object_rotate_z(head, -1.0, 1)
             End If
             If (GetAsyncKeyState(&H57) And 1) <> 0 Then 'W
                 If STATE_object_is_enabled(railgun) = 1 Then
@@ -104,14 +104,14 @@ Module Module1
                 End If
             End If
             If (GetAsyncKeyState(&H48) And 1) <> 0 Then 'H
-                get_next_animation_sequence(obj2)
+                get_next_animation_sequence(torso)
             End If
             If (GetAsyncKeyState(&H4C) And 1) <> 0 Then ' L
                 Dim seq As UInt32
-                seq = get_next_animation_sequence(obj1)
+                seq = get_next_animation_sequence(legs)
 
                 Dim anim As UInt32 = 0
-                anim = STATE_object_get_3D_animation(obj2)
+                anim = STATE_object_get_3D_animation(torso)
 
                 Dim torso_seq_name As New StringBuilder(256)
                 STATE_entity_get_name(seq, torso_seq_name, 256)
@@ -121,7 +121,7 @@ Module Module1
                 ' when its animation has a sequence with the same name, and otherwise it keeps its
                 ' current one.
                 If torso_seq <> 0 Then
-                    STATE_object_set_3D_sequence(obj2, torso_seq, 350)
+                    STATE_object_set_3D_sequence(torso, torso_seq, 350)
                 End If
             End If
         Loop
